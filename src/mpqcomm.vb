@@ -137,7 +137,7 @@ Public Class MPQComm
                         RcvMsgState = 2
                         RcvDataCount = 0
                         RcvStatus = COMM_STS_OK
-                    Else
+                    ElseIf (MsgData(MsgPtr) <> ESC) Then
                         RcvMsgState = 0
                     End If
                 Case 2
