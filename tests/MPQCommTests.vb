@@ -11,10 +11,7 @@ Public Class MPQCommTests
 
     Public Sub New()
         Socat = Process.Start("socat", $"pty,raw,echo=0,link={Link}A pty,raw,echo=0,link={Link}B")
-        Dim Deadline = DateTime.Now.AddSeconds(5)
-        While Not (File.Exists(Link & "A") AndAlso File.Exists(Link & "B")) AndAlso DateTime.Now < Deadline
-            Threading.Thread.Sleep(10)
-        End While
+        WaitUntil(Function() File.Exists(Link & "A") AndAlso File.Exists(Link & "B"))
         Device = New SerialPort(Link & "B") With {.ReadTimeout = 5000}
         Device.Open()
         Comm.CommPort = Link & "A"
@@ -25,6 +22,13 @@ Public Class MPQCommTests
         Device.Close()
         Socat.Kill()
         Socat.WaitForExit()
+    End Sub
+
+    Private Shared Sub WaitUntil(Condition As Func(Of Boolean))
+        Dim Deadline = DateTime.Now.AddSeconds(5)
+        While Not Condition() AndAlso DateTime.Now < Deadline
+            Threading.Thread.Sleep(10)
+        End While
     End Sub
 
     Private Sub Comm_NewResp(RespData() As Byte) Handles Comm.NewResp
@@ -84,10 +88,7 @@ Public Class MPQCommTests
         Comm.Open()
         Assert.True(PortHeld())
         Assert.Equal(Of Long)(MPQComm.STS_SUCCESS, Comm.Close())
-        Dim Deadline = DateTime.Now.AddSeconds(5)
-        While PortHeld() AndAlso DateTime.Now < Deadline
-            Threading.Thread.Sleep(10)
-        End While
+        WaitUntil(Function() Not PortHeld())
         Assert.False(PortHeld())
         Assert.Equal(Of Long)(MPQComm.STS_SUCCESS, Comm.Open())
         Assert.True(PortHeld())
