@@ -31,6 +31,8 @@ Public Class MPQComm
     Public PostResp() As Byte
     Function Open() As UInt32
         Dim ReturnStatus As UInt32 = STS_SUCCESS
+        ' A status left by an earlier failed Open would skip the wait below.
+        If (PortStatus = PORT_STS_ERROR) Then PortStatus = PORT_STS_CLOSED
 
         Dim ThreadObject As New Threading.Thread(AddressOf Me.CommService)
         ThreadObject.IsBackground = True
@@ -82,7 +84,7 @@ Public Class MPQComm
 
     Function PostCommand(ByVal Command() As Byte, ByVal CommandSize As UInt32)
         Dim CommandBytes As UInt32
-        Dim Sym As UInt32
+        Dim Sym As Integer 'Signed, so an empty command runs the loop below no times
         ' Worst case every command byte is ESC and gets doubled, so 2 header + 2N data + 2
         ' trailer bytes = 2N+4, exactly the 0..2N+3 bounds. For N=3 all ESC that is 10 bytes.
         Dim SendData(CommandSize * 2 + 3) As Byte

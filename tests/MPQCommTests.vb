@@ -56,19 +56,21 @@ Public Class MPQCommTests
     End Function
 
     <Fact>
-    Public Sub OpenSucceedsOnAPortAndFailsOnAMissingPath()
+    Public Sub OpenFailsOnAMissingPathThenSucceedsOnAPort()
+        Comm.CommPort = Link & "-missing"
+        Assert.Equal(Of Long)(MPQComm.STS_PORTOPENFAIL, Comm.Open())
+        Assert.Equal(Of Long)(MPQComm.PORT_STS_ERROR, Comm.PortStatus)
+        Comm.CommPort = Link & "A"
         Assert.Equal(Of Long)(MPQComm.STS_SUCCESS, Comm.Open())
         Assert.Equal(Of Long)(MPQComm.PORT_STS_OPEN, Comm.PortStatus)
-        Dim Missing As New MPQComm With {.CommPort = Link & "-missing"}
-        Assert.Equal(Of Long)(MPQComm.STS_PORTOPENFAIL, Missing.Open())
-        Assert.Equal(Of Long)(MPQComm.PORT_STS_ERROR, Missing.PortStatus)
     End Sub
 
     <Fact>
     Public Sub PostCommandWritesTheFrameWithEachEscDoubled()
         Comm.Open()
         Comm.PostCommand(Hex("01 1B 02"), 3)
-        Dim Expected = Hex("1B 53 01 1B 1B 02 1B 45")
+        Comm.PostCommand(Hex(""), 0)
+        Dim Expected = Hex("1B 53 01 1B 1B 02 1B 45 1B 53 1B 45")
         Dim Written = Expected.Select(Function(B) CByte(Device.ReadByte())).ToArray()
         Assert.Equal(Expected, Written)
         Threading.Thread.Sleep(100)
