@@ -38,9 +38,9 @@ Public Class MPQComm
         ThreadObject.IsBackground = True
         ThreadObject.Start()
 
-        'Wait for thread to start. Do a hold if PortStatus is closed (equals 0)
-        While (PortStatus = 0) : System.Threading.Thread.Sleep(10) : End While
-        If (PortStatus <> 1) Then ReturnStatus = STS_PORTOPENFAIL
+        'Wait for thread to start. Do a hold if PortStatus is closed
+        While (PortStatus = PORT_STS_CLOSED) : System.Threading.Thread.Sleep(10) : End While
+        If (PortStatus <> PORT_STS_OPEN) Then ReturnStatus = STS_PORTOPENFAIL
 
         Return ReturnStatus
 
