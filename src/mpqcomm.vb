@@ -50,9 +50,8 @@ Public Class MPQComm
         ' The loop in CommService exits on this value and closes the port on its own thread.
         PortStatus = PORT_STS_CLOSED
         System.Threading.Thread.Sleep(10)
-        Dim ReturnStatus As UInt32 = STS_SUCCESS
 
-        Return ReturnStatus
+        Return STS_SUCCESS
     End Function    'Close the Client Communication Port
 
     Sub CommService()
