@@ -107,7 +107,7 @@ Public Class MPQComm
         ' CommandBytes is the index of the EOF byte, so the count to send is one more.
         CommSerial.Write(SendData, 0, CommandBytes + 1)
 
-        Return 0
+        Return STS_SUCCESS
 
     End Function                                        'Process Net Client posted command
 
